@@ -737,10 +737,7 @@ Public Class RSClient
             Loop
 
         Finally
-            If bDebugMode Then
-                RaiseEvent Message(Me, oThreadWork.Name & " killed")
-                RaiseEvent ISerialClient_Message(Me, oThreadWork.Name & " killed")
-            End If
+            If bDebugMode Then LogWrite(oThreadWork.Name & " killed")
         End Try
     End Sub
 
