@@ -18,7 +18,7 @@ Friend Class Device
     Private Const O_RDWR As Integer = 2, O_NOCTTY As Integer = &H100, O_NONBLOCK As Integer = &H800
     Private Const EIO As Integer = 5
 
-    Private ReadOnly iMaster As Integer
+    Private iMaster As Integer
     Private ReadOnly sLink As String
     Public ReadOnly Path As String
 
@@ -68,8 +68,12 @@ Friend Class Device
         Return sSettings
     End Function
 
+    ''' <summary>
+    ''' Closes the device end once; later calls close nothing.
+    ''' </summary>
     Public Sub HangUp()
-        close(iMaster)
+        If iMaster >= 0 Then close(iMaster)
+        iMaster = -1
     End Sub
 
     Public Sub Dispose() Implements IDisposable.Dispose
