@@ -486,7 +486,7 @@ Public Class RSClient
 
     Public Function Connect() As Boolean Implements ISerialClient.Connect
         'Returns True for success, False for failure
-        If Not bQuit Then Return (False)        'Already Connected
+        If Not bQuit OrElse bConnected Then Return (False)        'Already Connected, or the last connection not yet closed
 
         Try
             'Bytes sent/recieved
@@ -509,7 +509,7 @@ Public Class RSClient
 
             ' Starts from the driver's current settings, so fields not assigned below keep
             ' their values.
-            GetCommState(iComHandle, udtDCB)
+            Dim bStateRead As Boolean = (GetCommState(iComHandle, udtDCB) <> 0)
             udtDCB.Parity = iParity
             udtDCB.StopBits = iStopBits
             udtDCB.ByteSize = iDataBits
@@ -548,7 +548,11 @@ Public Class RSClient
             udtDCB.EofChar = CByte(0)
             udtDCB.EvtChar = CByte(0)
 
-            SetCommState(iComHandle, udtDCB)
+            If Not bStateRead OrElse SetCommState(iComHandle, udtDCB) = 0 Then
+                LogWrite("Unable to open port " & iComPort)
+                CloseHandle(iComHandle) : iComHandle = 0
+                Return (False)
+            End If
 
             StartThreads()
             Return (True)
@@ -799,10 +803,10 @@ Public Class RSClient
 
         RaiseEvent Closed(Me)
         RaiseEvent ISerialClient_Closed(Me)
-        ' Cleared only after Closed is raised, so Closed handlers still see IsConnected True.
-        ' The handle is closed last.
-        bConnected = False
+        ' Cleared only after Closed is raised, so Closed handlers still see IsConnected True,
+        ' and after the handle is closed, so Connect cannot open the port before then.
         CloseHandle(iComHandle) : iComHandle = 0
+        bConnected = False
     End Sub
 
 #End Region

@@ -135,12 +135,19 @@ Public Class RSClientTests
 
     <Fact>
     Public Sub QuitClosesThePortAndConnectWorksAgain()
-        Dim oClient As New RSClient(9), oClosed As New AutoResetEvent(False)
-        AddHandler oClient.Closed, Sub() oClosed.Set()
+        Dim oClient As New RSClient(9), oClosing As New ManualResetEvent(False), oRelease As New ManualResetEvent(False)
+        ' Holds the client thread in Closed, before it closes the port.
+        AddHandler oClient.Closed,
+            Sub()
+                oClosing.Set()
+                oRelease.WaitOne(3000)
+            End Sub
         Connected(oClient,
             Sub(oDevice)
                 Assert.True(oClient.Quit())
-                Assert.True(oClosed.WaitOne(3000))
+                Assert.True(oClosing.WaitOne(3000))
+                Assert.False(oClient.Connect())
+                oRelease.Set()
                 Assert.True(Until(Function() Not oClient.IsConnected AndAlso oDevice.PortClosed))
                 Assert.True(oClient.Connect())
                 Assert.True(oClient.IsConnected)
