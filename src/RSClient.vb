@@ -1,4 +1,3 @@
-Imports System.Runtime.InteropServices
 Imports System.Threading
 
 Imports Velvero.MTMSInterface
@@ -334,7 +333,6 @@ Public Class RSClient
 
                 'Get the present modem state
                 If (GetCommModemStatus(iComHandle, iModemStat) = 0) Then
-                    Dim lpLastError As Integer = Marshal.GetLastWin32Error
                     Return (False)
                 End If
                 'We are connected if Carrier Detect state is available
@@ -489,8 +487,6 @@ Public Class RSClient
         If Not bQuit OrElse bConnected Then Return (False)        'Already Connected, or the last connection not yet closed
 
         Try
-            'Bytes sent/recieved
-            Dim sReadBuffer(512) As Byte
             Dim sPortName As String
 
             'Ports above COM9 need the device namespace prefix
