@@ -540,9 +540,9 @@ Public Class RSClient
             udtDCB.XoffLim = 128
             udtDCB.XonChar = &H11
             udtDCB.XoffChar = &H13
-            udtDCB.ErrorChar = CByte(0)
-            udtDCB.EofChar = CByte(0)
-            udtDCB.EvtChar = CByte(0)
+            udtDCB.ErrorChar = 0
+            udtDCB.EofChar = 0
+            udtDCB.EvtChar = 0
 
             If Not bStateRead OrElse SetCommState(iComHandle, udtDCB) = 0 Then
                 LogWrite("Unable to open port " & iComPort)
@@ -636,14 +636,14 @@ Public Class RSClient
     Function WaitData(ByVal iTimeout As Integer, Optional ByVal bMinBytes As Integer = 1) As Boolean Implements ISerialClient.WaitData
         'Returns True for success, False for failure
         Try
-            Dim lStart As Long = CLng(Now.Ticks \ 10000)
+            Dim lStart As Long = Now.Ticks \ 10000
 
             If bQuit Then Return (False)
             If (ReceiveBufferLen >= bMinBytes) Then Return (True)
 
             ' Polls every 50 ms, so the result can come up to about 50 ms late. An iTimeout of
             ' 0 or less returns after the first check.
-            Do While (CLng(Now.Ticks \ 10000) - lStart) < iTimeout
+            Do While ((Now.Ticks \ 10000) - lStart) < iTimeout
                 Thread.Sleep(50)
 
                 If (ReceiveBufferLen >= bMinBytes) Then Return (True)
@@ -657,12 +657,12 @@ Public Class RSClient
     Function WaitSend(ByVal iTimeout As Integer) As Boolean Implements ISerialClient.WaitSend
         'Returns True for success, False for failure
         Try
-            Dim lStart As Long = CLng(Now.Ticks \ 10000)
+            Dim lStart As Long = Now.Ticks \ 10000
 
             If bQuit Then Return (False)
             If (SendBufferLen <= 0) Then Return (True)
 
-            Do While (CLng(Now.Ticks \ 10000) - lStart) < iTimeout
+            Do While ((Now.Ticks \ 10000) - lStart) < iTimeout
                 Thread.Sleep(50)
 
                 If (SendBufferLen <= 0) Then Return (True)
