@@ -295,18 +295,17 @@ Public Class RSClient
     Public Property TimeOut() As Long Implements ISerialClient.TimeOut
         Get
             If (lTimeOut = 0) Then Return (0)
-            ' lTimeOut holds an absolute deadline in milliseconds, since Ticks are 100 ns and
-            ' \ 10000 converts to ms. The getter returns the milliseconds past the deadline
-            ' and is negative while time remains. For example, setting 5000 at 1,000,000 ms
-            ' stores 1,005,000, and reading at 1,002,000 gives -3000. A value of 0 disables
-            ' the timeout.
-            Return ((Now.Ticks \ 10000) - lTimeOut)
+            ' lTimeOut holds an absolute deadline in milliseconds. The getter returns the
+            ' milliseconds past the deadline and is negative while time remains. For example,
+            ' setting 5000 at 1,000,000 ms stores 1,005,000, and reading at 1,002,000 gives
+            ' -3000. A value of 0 disables the timeout.
+            Return ((Now.Ticks \ TimeSpan.TicksPerMillisecond) - lTimeOut)
         End Get
         Set(ByVal lValue As Long)
             If (lValue = 0) Then
                 lTimeOut = 0
             Else
-                lTimeOut = (Now.Ticks \ 10000) + lValue
+                lTimeOut = (Now.Ticks \ TimeSpan.TicksPerMillisecond) + lValue
             End If
         End Set
     End Property
@@ -636,14 +635,14 @@ Public Class RSClient
     Function WaitData(ByVal iTimeout As Integer, Optional ByVal bMinBytes As Integer = 1) As Boolean Implements ISerialClient.WaitData
         'Returns True for success, False for failure
         Try
-            Dim lStart As Long = Now.Ticks \ 10000
+            Dim lStart As Long = Now.Ticks \ TimeSpan.TicksPerMillisecond
 
             If bQuit Then Return (False)
             If (ReceiveBufferLen >= bMinBytes) Then Return (True)
 
             ' Polls every 50 ms, so the result can come up to about 50 ms late. An iTimeout of
             ' 0 or less returns after the first check.
-            Do While ((Now.Ticks \ 10000) - lStart) < iTimeout
+            Do While ((Now.Ticks \ TimeSpan.TicksPerMillisecond) - lStart) < iTimeout
                 Thread.Sleep(50)
 
                 If (ReceiveBufferLen >= bMinBytes) Then Return (True)
@@ -657,12 +656,12 @@ Public Class RSClient
     Function WaitSend(ByVal iTimeout As Integer) As Boolean Implements ISerialClient.WaitSend
         'Returns True for success, False for failure
         Try
-            Dim lStart As Long = Now.Ticks \ 10000
+            Dim lStart As Long = Now.Ticks \ TimeSpan.TicksPerMillisecond
 
             If bQuit Then Return (False)
             If (SendBufferLen <= 0) Then Return (True)
 
-            Do While ((Now.Ticks \ 10000) - lStart) < iTimeout
+            Do While ((Now.Ticks \ TimeSpan.TicksPerMillisecond) - lStart) < iTimeout
                 Thread.Sleep(50)
 
                 If (SendBufferLen <= 0) Then Return (True)
