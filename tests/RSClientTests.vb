@@ -1,5 +1,5 @@
 ''' <summary>
-''' One test a job of ../shared/jobs.md, through RSClient as a host uses it, with the rules and
+''' RSClient as a host uses it, one test for each thing the host does, with the rules and
 ''' error paths it rests on. Each test that connects has a port number of its own.
 ''' </summary>
 Public Class RSClientTests
